@@ -21,6 +21,20 @@ Public Class UtilsTests
         Return Enumerable.Range(y0, y1 - y0 + 1).SelectMany(Function(y) rgb.Skip(3 * (y * ONE_WIDTH + x0)).Take(3 * (x1 - x0 + 1))).ToArray()
     End Function
 
+    ''' <summary> The JPEG that a util wrote into _out, decoded to RGB; _out is cleared for the next one. </summary>
+    Private Function DecodeOut() As Byte()
+        Dim rgb As Byte() = Decode(_out.Take(JpegLength(_out)).ToArray(), OcrImageFormat.IMAGE_RGB)
+        Array.Clear(_out)
+        Return rgb
+    End Function
+
+    ''' <summary> The test frame compressed at quality 90 with nothing else done, decoded to RGB. </summary>
+    Private Function Plain() As Byte()
+        Dim width As Integer = 0, height As Integer = 0
+        Assert.Equal(1, ZallaTixUtils.util_compress_image(OcrImageFormat.IMAGE_RGB, _one, _one.Length, ONE_WIDTH, ONE_HEIGHT, NO_ROTATION, 90, _out, width, height))
+        Return DecodeOut()
+    End Function
+
     <Fact>
     Public Sub CompressImage_WritesAJpegOfTheAskedSize()
         Dim width As Integer = 180, height As Integer = 100
@@ -40,14 +54,11 @@ Public Class UtilsTests
 
     <Fact>
     Public Sub BlurImage_ChangesOnlyTheRectangle()
+        Dim plain As Byte() = Me.Plain()
         Dim width As Integer = 0, height As Integer = 0
-        Assert.Equal(1, ZallaTixUtils.util_compress_image(OcrImageFormat.IMAGE_RGB, _one, _one.Length, ONE_WIDTH, ONE_HEIGHT, NO_ROTATION, 90, _out, width, height))
-        Dim plain As Byte() = Decode(_out.Take(JpegLength(_out)).ToArray(), OcrImageFormat.IMAGE_RGB)
-
-        Array.Clear(_out)
         Assert.Equal(1, ZallaTixUtils.util_blur_image(OcrImageFormat.IMAGE_RGB, _one, _one.Length, ONE_WIDTH, ONE_HEIGHT, NO_ROTATION, 90, {60, 80, 300, 140}, 8, _out, width, height))
         Assert.Equal({ONE_WIDTH, ONE_HEIGHT}, {width, height})
-        Dim blurred As Byte() = Decode(_out.Take(JpegLength(_out)).ToArray(), OcrImageFormat.IMAGE_RGB)
+        Dim blurred As Byte() = DecodeOut()
 
         ' The text inside the rectangle is smeared; rows above it, in other JPEG blocks, are untouched.
         Dim inside_plain As Byte() = Region(plain, 80, 96, 280, 126), inside_blurred As Byte() = Region(blurred, 80, 96, 280, 126)
@@ -58,13 +69,10 @@ Public Class UtilsTests
 
     <Fact>
     Public Sub CompressWithWatermark_WritesInTheNamedCorner()
+        Dim plain As Byte() = Me.Plain()
         Dim width As Integer = 0, height As Integer = 0
-        Assert.Equal(1, ZallaTixUtils.util_compress_image(OcrImageFormat.IMAGE_RGB, _one, _one.Length, ONE_WIDTH, ONE_HEIGHT, NO_ROTATION, 90, _out, width, height))
-        Dim plain As Byte() = Decode(_out.Take(JpegLength(_out)).ToArray(), OcrImageFormat.IMAGE_RGB)
-
-        Array.Clear(_out)
         Assert.Equal(1, ZallaTixUtils.util_compress_image_with_watermark(OcrImageFormat.IMAGE_RGB, _one, _one.Length, ONE_WIDTH, ONE_HEIGHT, NO_ROTATION, 90, "EVL", &HFFFF00, &HFF, 3, 20, _out, width, height))
-        Dim marked As Byte() = Decode(_out.Take(JpegLength(_out)).ToArray(), OcrImageFormat.IMAGE_RGB)
+        Dim marked As Byte() = DecodeOut()
 
         Assert.NotEqual(Region(plain, 320, 0, 359, 31), Region(marked, 320, 0, 359, 31))
         Assert.Equal(Region(plain, 0, 0, 31, 31), Region(marked, 0, 0, 31, 31))
