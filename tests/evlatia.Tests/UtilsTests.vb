@@ -45,7 +45,8 @@ Public Class UtilsTests
 
         Array.Clear(_out)
         width = 180 : height = 100
-        Assert.Equal(1, ZallaTixUtils.util_compress_image(OcrImageFormat.IMAGE_JPEG, Jpeg("one.jpg"), Jpeg("one.jpg").Length, 0, 0, 0, 80, _out, width, height))
+        Dim one_jpeg As Byte() = Jpeg("one.jpg")
+        Assert.Equal(1, ZallaTixUtils.util_compress_image(OcrImageFormat.IMAGE_JPEG, one_jpeg, one_jpeg.Length, 0, 0, 0, 80, _out, width, height))
         Assert.Equal({100, 180}, {width, height})
         JpegLength(_out)
 
