@@ -745,11 +745,10 @@ Public NotInheritable Class ZalvinorAlprApi
 
     ''' <summary> This function releases all the allocated data to the OCR Instance decreasing the number of instances created.</summary>
     ''' <parameter> id_ocr Id of the OCR engine instance returned by OCRInitialize routine.</parameter>
+    ''' <returns>The engine's result: nonzero if the instance was found and released.</returns>
     Public Function shutdown(ByVal id As Integer) As Integer
 
-        Call ocrShutdown(id)
-
-        Return Nothing
+        Return ocrShutdown(id)
     End Function
 
     ''' <summary> This function checks whether the OCR engine framework is initialized or not.</summary>
@@ -1107,16 +1106,16 @@ Public NotInheritable Class ZalvinorAlprApi
         ' Decodes a zero-terminated UTF-16 little-endian string held in a raw byte array.
         Dim delimiter As Byte = 0
         Dim idx_end As Integer = 0
-        ' 128 bytes is 64 UTF-16 units, half of the 256-byte raw arrays. A terminator at byte 126
-        ' yields 63 characters. With no terminator before byte 128, the result is an empty string,
+        ' 256 bytes is 128 UTF-16 units, the size of the raw arrays. A terminator at byte 254
+        ' yields 127 characters. With no terminator in the array, the result is an empty string,
         ' not a truncated one.
-        Const MAX_SIZE_UNICODE_ARRAY As Integer = 128
+        Const MAX_SIZE_UNICODE_ARRAY As Integer = 256
 
         ' A Nothing array gives an empty string.
         If Not (arr_bytes Is Nothing) Then
-            ' The index steps by 2 because each UTF-16 unit is 2 bytes. The test reads the first,
-            ' low-order byte of each unit.
-            While (idx_end < MAX_SIZE_UNICODE_ARRAY) And (arr_bytes(idx_end) <> delimiter)
+            ' The index steps by 2 because each UTF-16 unit is 2 bytes. Only a unit whose two
+            ' bytes are both zero is the terminator.
+            While (idx_end < MAX_SIZE_UNICODE_ARRAY) AndAlso (arr_bytes(idx_end) <> delimiter Or arr_bytes(idx_end + 1) <> delimiter)
                 'Moving in unicode step (2 bytes)
                 idx_end += 2
             End While

@@ -36,7 +36,7 @@ Public Class ZalvinorEventPlateInfo
     ''' with different OCR ids count as equal.
     ''' </summary>
     Public Overloads Function Equals(ByVal other As ZalvinorEventPlateInfo) As Boolean Implements IEquatable(Of ZalvinorEventPlateInfo).Equals
-        Return _plate_info.PlateNumber.Equals(other._plate_info.PlateNumber)
+        Return other IsNot Nothing AndAlso String.Equals(_plate_info.PlateNumber, other._plate_info.PlateNumber)
     End Function
 
     ''' <summary>

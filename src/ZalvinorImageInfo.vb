@@ -70,7 +70,7 @@ Public Class ZalvinorImageInfo
     ''' <remarks>Compare to another of the same type</remarks>
     Public Overloads Function Equals(ByVal other As ZalvinorImageInfo) As Boolean Implements IEquatable(Of ZalvinorImageInfo).Equals
         ' Compares only the four metadata fields, not the pixel bytes.
-        Return _width.Equals(other._width) And _height.Equals(other._height) And _size.Equals(other._size) And _format.Equals(other._format)
+        Return other IsNot Nothing AndAlso (_width.Equals(other._width) And _height.Equals(other._height) And _size.Equals(other._size) And _format.Equals(other._format))
     End Function
 
     ''' <summary>

@@ -53,7 +53,8 @@ Public Class ZalvinorPlateInfo
 
     Public Overloads Function Equals(ByVal other As ZalvinorPlateInfo) As Boolean Implements IEquatable(Of ZalvinorPlateInfo).Equals
         ' Equality rests on the plate number alone; confidences, country and boxes are ignored.
-        Return _plate_number.Equals(other._plate_number)
+        ' Nothing is never equal.
+        Return other IsNot Nothing AndAlso String.Equals(_plate_number, other._plate_number)
     End Function
 
     ''' <summary>
@@ -301,11 +302,10 @@ Public Class ZalvinorPlateInfo
         _plate_country_confidence = src_object._plate_country_confidence
 
         ' Arrays are copied element by element, so the clone does not share them with its source.
-        ' Only the first 4 bounding-box values and the first ZALVINOR_STRING_BUFFER character
-        ' entries are copied; the last slot of each array keeps its default value.
-        Array.Copy(src_object._plate_bounding_box, _plate_bounding_box, 4)
-        Array.Copy(src_object._character_read_confidence, _character_read_confidence, ZALVINOR_STRING_BUFFER)
-        Array.Copy(src_object._character_bounding_box, _character_bounding_box, ZALVINOR_STRING_BUFFER)
+        ' Every slot is copied, the last bounding-box value and character entries included.
+        Array.Copy(src_object._plate_bounding_box, _plate_bounding_box, _plate_bounding_box.Length)
+        Array.Copy(src_object._character_read_confidence, _character_read_confidence, _character_read_confidence.Length)
+        Array.Copy(src_object._character_bounding_box, _character_bounding_box, _character_bounding_box.Length)
 
     End Sub
 

@@ -105,11 +105,14 @@ Public Class DataClassTests
         Assert.Equal(0, a.CompareTo(same))
         Assert.False(a.Equals(b))
         Assert.True(a.CompareTo(b) < 0)
+        Assert.False(a.Equals(Nothing))
+        Assert.False(New ZalvinorPlateInfo().Equals(a))
 
         Dim event_a As New ZalvinorEventPlateInfo With {.OcrId = 1, .PlateInfo = a}
         Dim event_same As New ZalvinorEventPlateInfo With {.OcrId = 2, .PlateInfo = same}
         Assert.True(event_a.Equals(event_same))
         Assert.True(event_a.CompareTo(New ZalvinorEventPlateInfo With {.PlateInfo = b}) < 0)
+        Assert.False(event_a.Equals(Nothing))
 
         Dim small As New ZalvinorImageInfo With {.ImageWidth = 2, .ImageHeight = 2, .ImageSize = 12}
         Dim other_shape As New ZalvinorImageInfo With {.ImageWidth = 4, .ImageHeight = 1, .ImageSize = 12}
@@ -117,6 +120,7 @@ Public Class DataClassTests
         Assert.False(small.Equals(other_shape))
         Assert.True(small.Equals(New ZalvinorImageInfo With {.ImageWidth = 2, .ImageHeight = 2, .ImageSize = 12}))
         Assert.True(small.CompareTo(New ZalvinorImageInfo With {.ImageSize = 13}) < 0)
+        Assert.False(small.Equals(Nothing))
     End Sub
 
 End Class

@@ -80,6 +80,16 @@ Public Class ReadingTests
     End Sub
 
     <Fact>
+    Public Sub PlateText_KeepsEveryUtf16Unit()
+        ' U+4E00 has a zero low-order byte, which is no terminator.
+        Dim decode As Reflection.MethodInfo = GetType(ZalvinorAlprApi).GetMethod("get_unicode_string_from_bytes_array", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim raw(255) As Byte
+        Dim plate As String = ChrW(&H4E00) & "A12345"
+        Text.Encoding.Unicode.GetBytes(plate).CopyTo(raw, 0)
+        Assert.Equal(plate, CStr(decode.Invoke(Api, {raw, 0})))
+    End Sub
+
+    <Fact>
     Public Sub Callback_GetsEachPlateOfAnAsynchronousRead()
         Dim received As ZalvinorEventPlateInfo = Nothing
         Dim arrived As New ManualResetEventSlim()
