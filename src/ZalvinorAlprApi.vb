@@ -906,27 +906,27 @@ Public NotInheritable Class ZalvinorAlprApi
                                         ByRef analytics_info As ZalvinorAnalytics) As Boolean
 
         'Preparing the structure to hold our data
-        Dim infoPlatePlateRaw As New tPlateDataRaw
+        Dim plateRaw As New tPlateDataRaw
         Dim analyticsRaw As New tAnalyticsRaw
 
         ' Holds the return code of ocrGetPlateInfo, which the check below treats as success or
         ' failure.
-        Dim roi_id As Integer = 0
+        Dim result_code As Integer = 0
 
         'Preparing the memory to be exchanged with the DLL
         Dim buff_plate As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(tPlateDataRaw)))
         ' fDeleteOld is False because the freshly allocated block holds no previously marshaled
         ' structure. True would try to release whatever bytes happen to be there.
-        Marshal.StructureToPtr(infoPlatePlateRaw, buff_plate, False)
+        Marshal.StructureToPtr(plateRaw, buff_plate, False)
 
         Dim buff_analytics As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(tAnalyticsRaw)))
         Marshal.StructureToPtr(analyticsRaw, buff_analytics, False)
 
         ''Calling the getter for the plate
-        roi_id = ocrGetPlateInfo(id, index_plate, buff_plate, buff_analytics)
+        result_code = ocrGetPlateInfo(id, index_plate, buff_plate, buff_analytics)
 
         ''Getting the data back from unmanaged to managed
-        infoPlatePlateRaw = CType(Marshal.PtrToStructure(buff_plate, GetType(tPlateDataRaw)), tPlateDataRaw)
+        plateRaw = CType(Marshal.PtrToStructure(buff_plate, GetType(tPlateDataRaw)), tPlateDataRaw)
         ' PtrToStructure copies into a new managed object, so the unmanaged buffers can be freed
         ' right after.
         analyticsRaw = CType(Marshal.PtrToStructure(buff_analytics, GetType(tAnalyticsRaw)), tAnalyticsRaw)
@@ -940,9 +940,9 @@ Public NotInheritable Class ZalvinorAlprApi
         ' Only a return of 1 counts as success. On any other value, plate_info and analytics_info
         ' are left exactly as the caller passed them. The conversion functions set properties on
         ' existing objects rather than creating them.
-        If roi_id = 1 Then
+        If result_code = 1 Then
             ''Converting the data to public structures
-            marshall_plate_to_public(plate_info, infoPlatePlateRaw)
+            marshall_plate_to_public(plate_info, plateRaw)
 
             ''Converting the data to public structures
             marshall_analytics_to_public(analytics_info, analyticsRaw)
@@ -950,7 +950,7 @@ Public NotInheritable Class ZalvinorAlprApi
         End If
 
         ' Same test as above: True only when ocrGetPlateInfo returned 1.
-        Return roi_id.Equals(1)
+        Return result_code.Equals(1)
 
     End Function
 
