@@ -66,29 +66,28 @@ Public Class ZalvinorPlateInfo
     ''' </summary>
     Public Shared Function FormatArabicPlateNumber(ByVal str_plate_number As String, ByVal b_switch As Boolean) As String
 
-        Dim inputString = str_plate_number
-        Dim ind As Integer = -1
-        Dim char_arab As Integer
-        Dim str_latin_chars As String = ""
-        Dim str_arabic_chars As String = ""
+        Dim idx_split As Integer = -1
+        Dim char_code As Integer
+        Dim str_digits As String = ""
+        Dim str_rest As String = ""
 
-        For int_a As Integer = 0 To inputString.Length - 1
-            char_arab = AscW(inputString(int_a))
-            If char_arab < 1632 Or char_arab > 1641 Then
-                ind = int_a
+        For idx_char As Integer = 0 To str_plate_number.Length - 1
+            char_code = AscW(str_plate_number(idx_char))
+            If char_code < 1632 Or char_code > 1641 Then
+                idx_split = idx_char
                 Exit For
             End If
         Next
 
-        ' ind is 0 when the first character is not such a digit. Then True reverses the whole
+        ' idx_split is 0 when the first character is not such a digit. Then True reverses the whole
         ' string and False returns it as it was.
-        If ind > -1 Then
-            str_latin_chars = inputString.Substring(0, ind)
-            str_arabic_chars = inputString.Substring(ind)
+        If idx_split > -1 Then
+            str_digits = str_plate_number.Substring(0, idx_split)
+            str_rest = str_plate_number.Substring(idx_split)
             If b_switch Then
-                Return str_latin_chars & StrReverse(str_arabic_chars)
+                Return str_digits & StrReverse(str_rest)
             Else
-                Return str_arabic_chars & str_latin_chars
+                Return str_rest & str_digits
             End If
         End If
 
