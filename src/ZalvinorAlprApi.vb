@@ -32,14 +32,14 @@ Public NotInheritable Class ZalvinorAlprApi
     <System.Runtime.InteropServices.StructLayoutAttribute(System.Runtime.InteropServices.LayoutKind.Sequential, CharSet:=System.Runtime.InteropServices.CharSet.Ansi, Pack:=8)>
     Private Class tPlateDataRaw
         ''' <summary> Plate number in Ascii format </summary>
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128) >
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZalvinorPlateInfo.ZALVINOR_STRING_BUFFER) >
         Public _plate_number_ascii As String
         ''' <summary> Plate's string codification in Unicode format </summary>
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=256) >
         Public _plate_number_unicode As Byte()
 
         ''' <summary> Plate country of origin string </summary>
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128) >
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZalvinorPlateInfo.ZALVINOR_STRING_BUFFER) >
         Public _plate_country As String
 
         ''' <summary> Plate state string </summary>
@@ -59,11 +59,11 @@ Public NotInheritable Class ZalvinorAlprApi
         Public _extended_info As Byte()
 
         ''' <summary> Plate read confidence for each character </summary>
-        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=128) >
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=ZalvinorPlateInfo.ZALVINOR_STRING_BUFFER) >
         Public _character_read_confidence As Double()
 
         ''' <summary> Bounding box for each Character in the array </summary>
-        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=128) >
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=ZalvinorPlateInfo.ZALVINOR_STRING_BUFFER) >
         Public _character_bounding_box As Integer()
 
         ''' <summary> Plate read confidence </summary>
@@ -109,19 +109,19 @@ Public NotInheritable Class ZalvinorAlprApi
         Public _vehicle_speed As Double
 
         ''' <summary> Make of calculate vehicle make* </summary>
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128) >
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZalvinorPlateInfo.ZALVINOR_STRING_BUFFER) >
         Public _vehicle_make As String
 
         ''' <summary> Model of calculate vehicle model* </summary>
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128) >
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZalvinorPlateInfo.ZALVINOR_STRING_BUFFER) >
         Public _vehicle_model As String
 
         ''' <summary> Color of calculate vehicle color* </summary>
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128) >
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZalvinorPlateInfo.ZALVINOR_STRING_BUFFER) >
         Public _vehicle_color As String
 
         ''' <summary> Class of calculate vehicle class* </summary>
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=128) >
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=ZalvinorPlateInfo.ZALVINOR_STRING_BUFFER) >
         Public _vehicle_class As String
 
         '( Using the same DB) with the information of the present in a specific region
