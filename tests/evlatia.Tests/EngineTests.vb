@@ -44,7 +44,7 @@ Public Class EngineTests
         Dim codes(63) As Integer
         Assert.Equal(1, Api.ocr_GetRegionId())
         Assert.Equal(6, Api.ocr_GetCodesCountriesAvailable(codes))
-        Assert.Equal({724, 250, 380, 826, 620, 528}, codes.Take(6))
+        Assert.Equal({SPAIN, FRANCE, 380, 826, 620, 528}, codes.Take(6))
 
         Assert.Equal(SPAIN, Api.get_world_country_state_code("Spain"))
         Assert.Equal(826, Api.get_world_country_state_code("uNITED kINGDOM"))
