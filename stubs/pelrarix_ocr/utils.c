@@ -89,6 +89,12 @@ unsigned char *decode_frame(int format, const unsigned char *src, int length, in
     return rgb;
 }
 
+/* 1 when the inclusive rectangle (x0, y0, x1, y1) is well formed and lies in a width x height image. */
+static int rect_inside(const int *r, int width, int height)
+{
+    return r[0] >= 0 && r[1] >= 0 && r[0] <= r[2] && r[1] <= r[3] && r[2] < width && r[3] < height;
+}
+
 /* The input decoded into a wand, or NULL. */
 static MagickWand *load(int format, const unsigned char *src, int length, int width, int height)
 {
@@ -143,8 +149,7 @@ int utilBlurPlate(int src_format, const unsigned char *input_image, int image_si
     MagickWand *wand = load(src_format, input_image, image_size, width, height);
     if (!wand) return 0;
     const int *r = region_rect;
-    if (r[0] < 0 || r[1] < 0 || r[0] > r[2] || r[1] > r[3] || r[2] >= (int)MagickGetImageWidth(wand)
-        || r[3] >= (int)MagickGetImageHeight(wand)) {
+    if (!rect_inside(r, (int)MagickGetImageWidth(wand), (int)MagickGetImageHeight(wand))) {
         DestroyMagickWand(wand);
         return 0;
     }
@@ -223,8 +228,7 @@ int utilGetImageRegionRGB(const tImageData *src_image, const int *region_rect, t
 {
     const int *r = region_rect;
     if (!src_image || !r || !region_image || !src_image->image || !region_image->image
-        || src_image->format != IMAGE_RGB || r[0] < 0 || r[1] < 0 || r[0] > r[2] || r[1] > r[3]
-        || r[2] >= src_image->width || r[3] >= src_image->height)
+        || src_image->format != IMAGE_RGB || !rect_inside(r, src_image->width, src_image->height))
         return 0;
     int w = r[2] - r[0] + 1, h = r[3] - r[1] + 1;
     for (int y = 0; y < h; y++)
