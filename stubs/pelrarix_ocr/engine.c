@@ -311,9 +311,7 @@ static void transform(const instance_t *in, unsigned char **pixels, const char *
 {
     static const double degrees[] = { 0, 90, 270, 180 };
     MagickWand *wand = wand_from(*pixels, *width, *height, map);
-    PixelWand *background = NewPixelWand();
-    if (in->rotation) MagickRotateImage(wand, background, degrees[in->rotation]);
-    DestroyPixelWand(background);
+    if (in->rotation) wand_rotate(wand, degrees[in->rotation]);
     double w = MagickGetImageWidth(wand), h = MagickGetImageHeight(wand);
     if (in->resize_width > 0 && (w > in->resize_width || h > in->resize_height)) {
         double scale = fmin(in->resize_width / w, in->resize_height / h);

@@ -58,10 +58,12 @@ typedef struct {
 } tEventPlateData;
 
 /* utils.c, shared with the reader: a frame of any format as RGB pixels (and grey ones when grey is
- * not NULL); a wand made from raw pixels ("RGB" or "I"), and the pixels of a wand. */
+ * not NULL); a wand made from raw pixels ("RGB" or "I"), a wand turned clockwise by degrees, and the pixels
+ * of a wand. */
 unsigned char *decode_frame(int format, const unsigned char *src, int length, int *width, int *height,
                             unsigned char **grey);
 MagickWand *wand_from(const unsigned char *pixels, int width, int height, const char *map);
+void wand_rotate(MagickWand *wand, double degrees);
 unsigned char *wand_pixels(MagickWand *wand, const char *map, int *width, int *height);
 
 #endif

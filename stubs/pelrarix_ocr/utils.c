@@ -20,6 +20,13 @@ MagickWand *wand_from(const unsigned char *pixels, int width, int height, const 
     return wand;
 }
 
+void wand_rotate(MagickWand *wand, double degrees)
+{
+    PixelWand *background = NewPixelWand();
+    MagickRotateImage(wand, background, degrees);
+    DestroyPixelWand(background);
+}
+
 unsigned char *wand_pixels(MagickWand *wand, const char *map, int *width, int *height)
 {
     *width = (int)MagickGetImageWidth(wand);
@@ -114,11 +121,7 @@ static int compress(MagickWand *wand, int code_rotation, int quality, unsigned c
     size_t length;
     if (*dest_width > 0 && *dest_height > 0)
         MagickResizeImage(wand, *dest_width, *dest_height, LanczosFilter, 1.0);
-    if (code_rotation >= 0 && code_rotation <= 2) {
-        PixelWand *background = NewPixelWand();
-        MagickRotateImage(wand, background, 90.0 * (code_rotation + 1));
-        DestroyPixelWand(background);
-    }
+    if (code_rotation >= 0 && code_rotation <= 2) wand_rotate(wand, 90.0 * (code_rotation + 1));
     MagickSetImageFormat(wand, "JPEG");
     MagickSetImageCompressionQuality(wand, quality);
     unsigned char *blob = MagickGetImageBlob(wand, &length);
